@@ -1,0 +1,5 @@
+Namespace Ledger
+Public Class Paths
+    Public Shared ReadOnly Users As String = Application.StartupPath & "\DATA\Users\"
+End Class
+End Namespace
