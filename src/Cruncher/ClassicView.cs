@@ -457,8 +457,8 @@ sealed class ClassicView : IView
         {
             lines.Add(Ui.Line.Strip(a.Title));
 
-            // Every kind other than Prepaid is labelled Savings, Withdrawable included.
-            var line = Ui.Line.Text(a.Kind == AccountKind.Prepaid ? "Prepaid" : "Savings", Money(a.Balance));
+            // A Locked account is labelled Prepaid; every other kind, Withdrawable included, Savings.
+            var line = Ui.Line.Text(a.Kind == AccountKind.Locked ? "Prepaid" : "Savings", Money(a.Balance));
             line.Buttons = new List<(string, Action)> { ("+" + Money(BankApp.Step), () => _app.Deposit(a.Id)) };
             // Only Withdrawable accounts get a withdraw button; the others can only be paid into
             // or read.

@@ -292,8 +292,8 @@ internal sealed class ModernView : IView
             RectTransform row = Ui.Rect(card, "Account", .03f, top, .97f, bottom);
             ModernUi.Label(row, account.Title, Text, ModernUi.Ink, 0f, .55f, .65f, 1f, TextAlignmentOptions.MidlineLeft, true);
             ModernUi.Label(row, BankApp.Money(account.Balance), Text, ModernUi.Ink, .6f, .55f, 1f, 1f, TextAlignmentOptions.MidlineRight, false);
-            // Every kind other than Prepaid is labelled savings.
-            ModernUi.Label(row, account.Kind == AccountKind.Prepaid ? "prepaid" : "savings", Small, ModernUi.Muted, 0f, Nav, .3f, .5f, TextAlignmentOptions.MidlineLeft, false);
+            // A Locked account is labelled prepaid; every other kind savings.
+            ModernUi.Label(row, account.Kind == AccountKind.Locked ? "prepaid" : "savings", Small, ModernUi.Muted, 0f, Nav, .3f, .5f, TextAlignmentOptions.MidlineLeft, false);
             float left = .3f;
             ModernUi.ButtonAt(row, "+" + BankApp.Money(BankApp.Step), () => _app.Deposit(account.Id), left, .06f, left + .22f, .48f, true, Small); left += .24f;
             // Only withdrawable accounts get a minus button. Each button shifts the start by .24,

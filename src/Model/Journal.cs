@@ -39,7 +39,7 @@ internal static class Journal
     /// another are one line. Only consecutive ones merge, so a purchase between
     /// them keeps them apart.
     /// </summary>
-    public static Entry Add(string account, int amount, int balance, string category, string memo, string reason, bool merge = false)
+    public static Entry Add(string account, int amount, int balance, string category, string memo, string reason = "", bool merge = false)
     {
         var t = Now;
 
