@@ -271,10 +271,11 @@ namespace Ledger.Cruncher
             try
             {
                 // A failed check or a failed payment only shows a notice. An exception is logged
-                // and shows nothing.
-                if (Bank.Balance < bill.AmountDue) Say("Not enough money.");
+                // and shows nothing. The amount is read before paying, since a paid-off bill then owes 0.
+                int amount = bill.AmountDue;
+                if (Bank.Balance < amount) Say("Not enough money.");
                 else if (!bill.Pay()) Say("The payment didn't go through.");
-                else Say($"Paid {Money(bill.AmountDue)} to {bill.Payee}.");
+                else Say($"Paid {Money(amount)} to {bill.Payee}.");
             }
             catch (Exception e)
             {
