@@ -1,0 +1,6 @@
+Namespace Ledger
+Public Enum LoadingType
+    Start
+    Finish
+End Enum
+End Namespace
