@@ -23,8 +23,6 @@ namespace Il2CppInterop.Runtime.InteropTypes.Arrays
         public Il2CppStructArray(long size) { Items = new T[size]; }
         private Il2CppStructArray(T[] items) { Items = items; }
 
-        public int Length => Items.Length;
-
         public T this[int i]
         {
             get => Items[i];
