@@ -185,9 +185,11 @@ public static class Bank
     /// <summary>Move money out of one of its accounts into the main one. Locked accounts refuse.</summary>
     public static bool Withdraw(string id, int amount)
     {
-        // The account is debited and recorded before the main account is credited.
+        // The account is debited and recorded before the main account is credited. With no
+        // GameplayController, Post could not credit it, so the withdrawal is refused.
         var account = GetAccount(id);
-        if (account is null || account.Kind != AccountKind.Withdrawable || amount <= 0 || account.Balance < amount)
+        if (account is null || account.Kind != AccountKind.Withdrawable || amount <= 0 || account.Balance < amount
+            || GameplayController.Instance == null)
             return false;
         account.Balance -= amount;
         Journal.Add(id, -amount, account.Balance, Categories.Transfers, "To main account", "");
@@ -228,7 +230,8 @@ public static class Bank
     public static void CloseAccount(string id, bool refund, string memo)
     {
         var account = GetAccount(id);
-        if (account is null) return;
+        // With no GameplayController, Post could not pay a refund, so an account with money in it stays open.
+        if (account is null || refund && account.Balance > 0 && GameplayController.Instance == null) return;
         // A balance of zero or less records no row. Without a refund the money is recorded as
         // leaving and goes nowhere. The account is removed in both cases.
         var left = account.Balance;

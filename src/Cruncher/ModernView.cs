@@ -385,13 +385,13 @@ internal sealed class ModernView : IView
             1 => "Fair",
             _ => "Poor",
         };
-        // Requiring perDay >= 1 and a positive balance also keeps the "lasts" division below from
-        // using zero or a negative balance.
-        bool spending = perDay >= 1 && Bank.Balance > 0;
+        // The "lasts" line below also requires a positive balance, so its division never uses zero
+        // or a negative balance.
+        bool spending = perDay >= 1;
         ModernUi.Label(card, spending ? BankApp.Money((int)Math.Round(perDay)) + " a day" : "Spending: little", .04f, ModernUi.Ink, .03f, .5f, .5f, .95f, TextAlignmentOptions.MidlineLeft, false);
         ModernUi.Label(card, "Standing: <b>" + grade + "</b>", .04f, overdue > 0 ? ModernUi.Out : ModernUi.Ink, .5f, .5f, .97f, .95f, TextAlignmentOptions.MidlineRight, false);
         // Spending 350 in a week is 50 a day, so a balance of 1000 lasts about 20 days.
-        ModernUi.Label(card, spending ? $"lasts ~{Math.Floor(Bank.Balance / perDay):0} days" : "", .035f, ModernUi.Muted, .03f, Nav, .5f, .5f, TextAlignmentOptions.MidlineLeft, false);
+        ModernUi.Label(card, spending && Bank.Balance > 0 ? $"lasts ~{Math.Floor(Bank.Balance / perDay):0} days" : "", .035f, ModernUi.Muted, .03f, Nav, .5f, .5f, TextAlignmentOptions.MidlineLeft, false);
         ModernUi.Label(card, $"Base rate {Ledger.Cruncher.Statistics.BaseRate():0.0}%", .035f, ModernUi.Muted, .5f, Nav, .97f, .5f, TextAlignmentOptions.MidlineRight, false);
     }
 

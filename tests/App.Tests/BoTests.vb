@@ -37,6 +37,10 @@ Public Class BoTests
         BO.User.Save(New BO.User With {.UserName = "zed", .Password = "pw", .Name = "Zed", .UserType = "Admin"})
         BO.User.Save(New BO.User With {.UserName = "amy", .Password = "pw", .Name = "Amy", .UserType = "User"})
         Assert.Equal({"Amy", "Zed"}, Column(BO.User.GetUsers(), "Name"))
+        ' The same password is kept as two different salted hashes, never as itself.
+        Dim stored = Column(BO.User.GetUsers(), "Password")
+        Assert.DoesNotContain("pw", stored)
+        Assert.NotEqual(stored(0), stored(1))
         Dim u = BO.User.GetInfo("zed", "pw")
         Assert.Equal({"zed", "Zed", "Admin"}, {u.UserName, u.Name, u.UserType})
         Assert.NotEqual(0, u.Id)
