@@ -53,7 +53,7 @@ internal sealed class ModernView : IView
         if (!_app.Mine)
         {
             _right.text = "";
-            RectTransform box = ModernUi.CardPanel(_content, "Locked", Nav, .35f, .95f, .7f);
+            RectTransform box = ModernUi.CardPanel(_content, "Locked", .05f, .35f, .95f, .7f);
             ModernUi.Label(box, "Access restricted", .055f, ModernUi.Ink, .06f, .5f, .94f, .9f, TextAlignmentOptions.MidlineLeft, true);
             ModernUi.Label(box, "Log in under your own name.", Text, ModernUi.Muted, .06f, .1f, .94f, .5f, TextAlignmentOptions.MidlineLeft, false);
             return;
@@ -107,7 +107,7 @@ internal sealed class ModernView : IView
         // Items are .13 tall stacked down from .98, so the fifth ends at .33.
         float top = .98f - index * .13f;
         RectTransform item = Ui.Panel(_nav, "NavItem", on ? ModernUi.Screen : ModernUi.Nav, 0f, top - .13f, 1f, top);
-        if (on) Ui.Panel(item, "Stripe", ModernUi.Accent, 0f, 0f, Nav, 1f);
+        if (on) Ui.Panel(item, "Stripe", ModernUi.Accent, 0f, 0f, .05f, 1f);
         ModernUi.Label(item, name, Nav, on ? ModernUi.NavOnText : ModernUi.NavText, .11f, 0f, .98f, 1f, TextAlignmentOptions.MidlineLeft, on);
         Ui.Clickable(item, click);
     }
@@ -134,7 +134,7 @@ internal sealed class ModernView : IView
         if (bills.Count == 0) ModernUi.Label(due, "Nothing due.", Text, ModernUi.Muted, .04f, 0f, .96f, 1f, TextAlignmentOptions.MidlineLeft, false);
         for (int i = 0; i < bills.Count; i++)
         {
-            (float top, float bottom) = ModernUi.RowY(i, BillRows - 1, .95f, Nav);
+            (float top, float bottom) = ModernUi.RowY(i, BillRows - 1, .95f, .05f);
             BillRow(Ui.Rect(due, "Bill", .03f, top, .97f, bottom), bills[i], now);
         }
 
@@ -147,7 +147,7 @@ internal sealed class ModernView : IView
             for (int i = 0; i < accounts.Count; i++)
             {
                 (float top, float bottom) = ModernUi.RowY(i, AccountRows - 1, .94f, .06f);
-                RectTransform row = Ui.Rect(side, "Account", Nav, top, .95f, bottom);
+                RectTransform row = Ui.Rect(side, "Account", .05f, top, .95f, bottom);
                 Account account = accounts[i];
                 ModernUi.Label(row, account.Title + "\n<color=#5F5E5A>" + BankApp.Money(account.Balance) + "</color>",
                     Small, ModernUi.Ink, 0f, 0f, .66f, 1f, TextAlignmentOptions.MidlineLeft, false);
@@ -160,7 +160,7 @@ internal sealed class ModernView : IView
         RectTransform recent = ModernUi.CardPanel(c, "Recent", sideEnd, 0f, 1f, .35f);
         // Reverse puts the journal's last entries first, so the three shown are its latest three.
         List<Entry> shown = Journal.Entries.Where(e => e.Account == "main").Reverse().Take(3).ToList();
-        if (shown.Count == 0) ModernUi.Label(recent, "No transactions yet.", Text, ModernUi.Muted, Nav, 0f, .95f, 1f, TextAlignmentOptions.MidlineLeft, false);
+        if (shown.Count == 0) ModernUi.Label(recent, "No transactions yet.", Text, ModernUi.Muted, .05f, 0f, .95f, 1f, TextAlignmentOptions.MidlineLeft, false);
         for (int i = 0; i < shown.Count; i++)
         {
             (float top, float bottom) = ModernUi.RowY(i, 3, .94f, .06f);
@@ -293,7 +293,7 @@ internal sealed class ModernView : IView
             ModernUi.Label(row, account.Title, Text, ModernUi.Ink, 0f, .55f, .65f, 1f, TextAlignmentOptions.MidlineLeft, true);
             ModernUi.Label(row, BankApp.Money(account.Balance), Text, ModernUi.Ink, .6f, .55f, 1f, 1f, TextAlignmentOptions.MidlineRight, false);
             // A Locked account is labelled prepaid; every other kind savings.
-            ModernUi.Label(row, account.Kind == AccountKind.Locked ? "prepaid" : "savings", Small, ModernUi.Muted, 0f, Nav, .3f, .5f, TextAlignmentOptions.MidlineLeft, false);
+            ModernUi.Label(row, account.Kind == AccountKind.Locked ? "prepaid" : "savings", Small, ModernUi.Muted, 0f, .05f, .3f, .5f, TextAlignmentOptions.MidlineLeft, false);
             float left = .3f;
             ModernUi.ButtonAt(row, "+" + BankApp.Money(BankApp.Step), () => _app.Deposit(account.Id), left, .06f, left + .22f, .48f, true, Small); left += .24f;
             // Only withdrawable accounts get a minus button. Each button shifts the start by .24,
@@ -391,8 +391,8 @@ internal sealed class ModernView : IView
         ModernUi.Label(card, spending ? BankApp.Money((int)Math.Round(perDay)) + " a day" : "Spending: little", .04f, ModernUi.Ink, .03f, .5f, .5f, .95f, TextAlignmentOptions.MidlineLeft, false);
         ModernUi.Label(card, "Standing: <b>" + grade + "</b>", .04f, overdue > 0 ? ModernUi.Out : ModernUi.Ink, .5f, .5f, .97f, .95f, TextAlignmentOptions.MidlineRight, false);
         // Spending 350 in a week is 50 a day, so a balance of 1000 lasts about 20 days.
-        ModernUi.Label(card, spending && Bank.Balance > 0 ? $"lasts ~{Math.Floor(Bank.Balance / perDay):0} days" : "", .035f, ModernUi.Muted, .03f, Nav, .5f, .5f, TextAlignmentOptions.MidlineLeft, false);
-        ModernUi.Label(card, $"Base rate {Ledger.Cruncher.Statistics.BaseRate():0.0}%", .035f, ModernUi.Muted, .5f, Nav, .97f, .5f, TextAlignmentOptions.MidlineRight, false);
+        ModernUi.Label(card, spending && Bank.Balance > 0 ? $"lasts ~{Math.Floor(Bank.Balance / perDay):0} days" : "", .035f, ModernUi.Muted, .03f, .05f, .5f, .5f, TextAlignmentOptions.MidlineLeft, false);
+        ModernUi.Label(card, $"Base rate {Ledger.Cruncher.Statistics.BaseRate():0.0}%", .035f, ModernUi.Muted, .5f, .05f, .97f, .5f, TextAlignmentOptions.MidlineRight, false);
     }
 
     // Fixed pages, clamped here so the counter cannot sit past the end
@@ -413,8 +413,8 @@ internal sealed class ModernView : IView
         // A single page draws no pager.
         if (pages <= 1) return;
         RectTransform pager = Ui.Rect(c, "Pager", 0f, 0f, 1f, .1f);
-        ModernUi.ButtonAt(pager, "<", () => _app.Turn(-1), 0f, Nav, .12f, .95f, false, .055f);
+        ModernUi.ButtonAt(pager, "<", () => _app.Turn(-1), 0f, .05f, .12f, .95f, false, .055f);
         ModernUi.Label(pager, $"{_app.Page + 1} / {pages}", Text, ModernUi.Muted, .14f, 0f, .86f, 1f, TextAlignmentOptions.Center, false);
-        ModernUi.ButtonAt(pager, ">", () => _app.Turn(1), .88f, Nav, 1f, .95f, false, .055f);
+        ModernUi.ButtonAt(pager, ">", () => _app.Turn(1), .88f, .05f, 1f, .95f, false, .055f);
     }
 }
