@@ -134,8 +134,8 @@ internal sealed class ModernView : IView
         if (bills.Count == 0) ModernUi.Label(due, "Nothing due.", Text, ModernUi.Muted, .04f, 0f, .96f, 1f, TextAlignmentOptions.MidlineLeft, false);
         for (int i = 0; i < bills.Count; i++)
         {
-            (float top, float bottom) = ModernUi.RowY(i, BillRows - 1, .95f, .05f);
-            BillRow(Ui.Rect(due, "Bill", .03f, top, .97f, bottom), bills[i], now);
+            (float bottom, float top) = ModernUi.RowY(i, BillRows - 1, .95f, .05f);
+            BillRow(Ui.Rect(due, "Bill", .03f, bottom, .97f, top), bills[i], now);
         }
 
         List<Account> accounts = Bank.Accounts.OrderBy(a => a.Title).Take(AccountRows - 1).ToList();
@@ -146,8 +146,8 @@ internal sealed class ModernView : IView
             RectTransform side = ModernUi.CardPanel(c, "Accounts", 0f, 0f, .49f, .35f);
             for (int i = 0; i < accounts.Count; i++)
             {
-                (float top, float bottom) = ModernUi.RowY(i, AccountRows - 1, .94f, .06f);
-                RectTransform row = Ui.Rect(side, "Account", .05f, top, .95f, bottom);
+                (float bottom, float top) = ModernUi.RowY(i, AccountRows - 1, .94f, .06f);
+                RectTransform row = Ui.Rect(side, "Account", .05f, bottom, .95f, top);
                 Account account = accounts[i];
                 ModernUi.Label(row, account.Title + "\n<color=#5F5E5A>" + BankApp.Money(account.Balance) + "</color>",
                     Small, ModernUi.Ink, 0f, 0f, .66f, 1f, TextAlignmentOptions.MidlineLeft, false);
@@ -163,8 +163,8 @@ internal sealed class ModernView : IView
         if (shown.Count == 0) ModernUi.Label(recent, "No transactions yet.", Text, ModernUi.Muted, .05f, 0f, .95f, 1f, TextAlignmentOptions.MidlineLeft, false);
         for (int i = 0; i < shown.Count; i++)
         {
-            (float top, float bottom) = ModernUi.RowY(i, 3, .94f, .06f);
-            RectTransform row = Ui.Rect(recent, "Recent", .04f, top, .96f, bottom);
+            (float bottom, float top) = ModernUi.RowY(i, 3, .94f, .06f);
+            RectTransform row = Ui.Rect(recent, "Recent", .04f, bottom, .96f, top);
             ModernUi.Label(row, BankApp.Memo(shown[i]), Small, ModernUi.Ink, 0f, 0f, .66f, 1f, TextAlignmentOptions.MidlineLeft, false);
             ModernUi.Label(row, BankApp.Signed(shown[i].Amount), Small, shown[i].Amount >= 0 ? ModernUi.In : ModernUi.Out,
                 .6f, 0f, 1f, 1f, TextAlignmentOptions.MidlineRight, false);
@@ -234,15 +234,15 @@ internal sealed class ModernView : IView
         int n = 0;
         foreach ((string? label, Entry? e) in rows.Skip(_app.Page * StatementLines).Take(StatementLines))
         {
-            (float top, float bottom) = ModernUi.RowY(n++, StatementLines, .98f, .02f);
+            (float bottom, float top) = ModernUi.RowY(n++, StatementLines, .98f, .02f);
             if (label != null)
             {
-                ModernUi.Label(card, label, Small, ModernUi.Muted, .03f, top, .97f, bottom, TextAlignmentOptions.MidlineLeft, true);
+                ModernUi.Label(card, label, Small, ModernUi.Muted, .03f, bottom, .97f, top, TextAlignmentOptions.MidlineLeft, true);
                 continue;
             }
             if (e == null) continue;
             // Stripes follow the slot position, header slots included, not the count of entries.
-            RectTransform row = Ui.Panel(card, "Line", (n - 1) % 2 == 0 ? ModernUi.Card : ModernUi.Zebra, 0f, top, 1f, bottom);
+            RectTransform row = Ui.Panel(card, "Line", (n - 1) % 2 == 0 ? ModernUi.Card : ModernUi.Zebra, 0f, bottom, 1f, top);
             ModernUi.Label(row, BankApp.Clock(e.T) + " " + BankApp.Memo(e), Small, ModernUi.Ink, .03f, 0f, .6f, 1f, TextAlignmentOptions.MidlineLeft, false);
             ModernUi.Label(row, BankApp.Signed(e.Amount), Small, e.Amount >= 0 ? ModernUi.In : ModernUi.Out, .58f, 0f, .79f, 1f, TextAlignmentOptions.MidlineRight, false);
             ModernUi.Label(row, BankApp.Money(e.Balance), Small, ModernUi.Muted, .79f, 0f, .97f, 1f, TextAlignmentOptions.MidlineRight, false);
@@ -261,8 +261,8 @@ internal sealed class ModernView : IView
         int n = 0;
         foreach (IBill bill in bills.Skip(_app.Page * BillRows).Take(BillRows))
         {
-            (float top, float bottom) = ModernUi.RowY(n++, BillRows, .96f, .04f);
-            RectTransform row = Ui.Rect(card, "Bill", .03f, top, .97f, bottom);
+            (float bottom, float top) = ModernUi.RowY(n++, BillRows, .96f, .04f);
+            RectTransform row = Ui.Rect(card, "Bill", .03f, bottom, .97f, top);
             ModernUi.Label(row, bill.Payee, Small, ModernUi.Muted, 0f, .62f, 1f, .95f, TextAlignmentOptions.MidlineLeft, false);
             BillRow(Ui.Rect(row, "Main", 0f, .28f, 1f, .64f), bill, now);
             // The source account is shown when it still exists. Otherwise the row gives the due
@@ -288,8 +288,8 @@ internal sealed class ModernView : IView
         int n = 0;
         foreach (Account account in all.Skip(_app.Page * AccountRows).Take(AccountRows))
         {
-            (float top, float bottom) = ModernUi.RowY(n++, AccountRows, .96f, .04f);
-            RectTransform row = Ui.Rect(card, "Account", .03f, top, .97f, bottom);
+            (float bottom, float top) = ModernUi.RowY(n++, AccountRows, .96f, .04f);
+            RectTransform row = Ui.Rect(card, "Account", .03f, bottom, .97f, top);
             ModernUi.Label(row, account.Title, Text, ModernUi.Ink, 0f, .55f, .65f, 1f, TextAlignmentOptions.MidlineLeft, true);
             ModernUi.Label(row, BankApp.Money(account.Balance), Text, ModernUi.Ink, .6f, .55f, 1f, 1f, TextAlignmentOptions.MidlineRight, false);
             // A Locked account is labelled prepaid; every other kind savings.
@@ -330,15 +330,15 @@ internal sealed class ModernView : IView
         int most = rows.Max(g => g.Item2);
         for (int i = 0; i < rows.Count; i++)
         {
-            (float top, float bottom) = ModernUi.RowY(i, MaxCategories, .84f, .03f);
-            float middle = (top + bottom) / 2f;
-            ModernUi.Label(card, rows[i].category, .035f, ModernUi.Ink, .06f, middle, .62f, bottom, TextAlignmentOptions.MidlineLeft, false);
-            ModernUi.Label(card, BankApp.Money(rows[i].amount), .035f, ModernUi.Ink, .55f, middle, .94f, bottom, TextAlignmentOptions.MidlineRight, false);
+            (float bottom, float top) = ModernUi.RowY(i, MaxCategories, .84f, .03f);
+            float middle = (bottom + top) / 2f;
+            ModernUi.Label(card, rows[i].category, .035f, ModernUi.Ink, .06f, middle, .62f, top, TextAlignmentOptions.MidlineLeft, false);
+            ModernUi.Label(card, BankApp.Money(rows[i].amount), .035f, ModernUi.Ink, .55f, middle, .94f, top, TextAlignmentOptions.MidlineRight, false);
             // Widths are relative to the largest category, which spans .88. Amounts 200 and 50
             // give .88 and .22, and the .03 floor keeps tiny categories visible. most is never
             // zero, since every grouped amount is positive.
             float width = Math.Max(.03f, .88f * rows[i].amount / most);
-            Ui.Panel(card, "Bar", ModernUi.Spend, .06f, top + (middle - top) * .2f, .06f + width, middle - (middle - top) * .1f);
+            Ui.Panel(card, "Bar", ModernUi.Spend, .06f, bottom + (middle - bottom) * .2f, .06f + width, middle - (middle - bottom) * .1f);
         }
     }
 
