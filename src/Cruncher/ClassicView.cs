@@ -266,16 +266,16 @@ sealed class ClassicView : IView
         // Outgoing amounts are negative, so their sum is negated to show spending as a positive
         // figure. Entries Internal reports are left out.
         int spent = -week.Where(e => e.Amount < 0 && !Internal(e)).Sum(e => e.Amount);
-        var bundle = Bank.AllBills.Where(b => b.Status != BillStatus.Paid).ToList();
-        int overdue = bundle.Count(b => b.Status == BillStatus.Overdue);
+        var unpaid = Bank.AllBills.Where(b => b.Status != BillStatus.Paid).ToList();
+        int overdue = unpaid.Count(b => b.Status == BillStatus.Overdue);
         int accounts = Bank.Accounts.Count();
 
         var on = _app.Current;
         Tile(0, 5, "Account", "Balance " + Money(Bank.Balance), Ui.Grey, on == BankApp.Tab.Account, () => _app.Open(BankApp.Tab.Account));
         Tile(1, 5, "Statement", $"{week.Count} this week", Ui.Grey, on == BankApp.Tab.Statement, () => _app.Open(BankApp.Tab.Statement));
         Tile(2, 5, "Statistics", Money(spent) + " spent", Ui.Grey, on == BankApp.Tab.Statistics, () => _app.Open(BankApp.Tab.Statistics));
-        Tile(3, 5, "Bills", overdue > 0 ? $"{overdue} overdue" : bundle.Count > 0 ? $"{bundle.Count} due" : "Nothing due",
-             overdue > 0 ? Ui.Out : bundle.Count > 0 ? Ui.Warn : Ui.Grey, on == BankApp.Tab.Bills, () => _app.Open(BankApp.Tab.Bills));
+        Tile(3, 5, "Bills", overdue > 0 ? $"{overdue} overdue" : unpaid.Count > 0 ? $"{unpaid.Count} due" : "Nothing due",
+             overdue > 0 ? Ui.Out : unpaid.Count > 0 ? Ui.Warn : Ui.Grey, on == BankApp.Tab.Bills, () => _app.Open(BankApp.Tab.Bills));
         Tile(4, 5, "Accounts", accounts > 0 ? $"{accounts} open" : "None yet", Ui.Grey, on == BankApp.Tab.Accounts, () => _app.Open(BankApp.Tab.Accounts));
     }
 
@@ -312,11 +312,11 @@ sealed class ClassicView : IView
         header.Add(Holder() + " · today " + Signed(net));
 
         // What is next, with the button to pay it without leaving the screen.
-        var bundle = Bank.AllBills.Where(b => b.Status != BillStatus.Paid).ToList();
-        if (bundle.Count > 0)
+        var unpaid = Bank.AllBills.Where(b => b.Status != BillStatus.Paid).ToList();
+        if (unpaid.Count > 0)
         {
             lines.Add(Ui.Line.Strip("Upcoming"));
-            foreach (var b in bundle) lines.Add(BillLine(b, now));
+            foreach (var b in unpaid) lines.Add(BillLine(b, now));
         }
 
         var named = Bank.Accounts.OrderBy(a => a.Title).ToList();
@@ -411,18 +411,18 @@ sealed class ClassicView : IView
     private void BillsScreen(List<string> header, List<Ui.Line> lines)
     {
         float now = SessionData.Instance.gameTime;
-        var bundle = Bank.AllBills.Where(b => b.Status != BillStatus.Paid).ToList();
+        var unpaid = Bank.AllBills.Where(b => b.Status != BillStatus.Paid).ToList();
 
         header.Add("Bills");
-        header.Add(bundle.Count == 0 ? "Nothing due" : $"{bundle.Count} due, {Money(bundle.Sum(b => b.AmountDue))} in all");
+        header.Add(unpaid.Count == 0 ? "Nothing due" : $"{unpaid.Count} due, {Money(unpaid.Sum(b => b.AmountDue))} in all");
         header.Add("Your balance " + Money(Bank.Balance));
 
-        if (bundle.Count == 0) lines.Add(Ui.Line.Text("Nothing due.", "", Ui.Grey));
+        if (unpaid.Count == 0) lines.Add(Ui.Line.Text("Nothing due.", "", Ui.Grey));
 
         // Every bill is a strip with the payee, its line with the Pay
         // button, and a quiet line saying which account the money comes
         // from, or when the bill is due.
-        foreach (var b in bundle)
+        foreach (var b in unpaid)
         {
             lines.Add(Ui.Line.Strip(b.Payee));
             lines.Add(BillLine(b, now));

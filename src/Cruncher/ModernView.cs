@@ -63,14 +63,14 @@ internal sealed class ModernView : IView
         _right.text = _app.Notice.Length > 0 ? "<color=#FAC775>" + _app.Notice + "</color>" : TopRight();
 
         // This counts every unpaid bill, whether due or overdue.
-        int overdue = Bank.AllBills.Count(b => b.Status != BillStatus.Paid);
+        int unpaid = Bank.AllBills.Count(b => b.Status != BillStatus.Paid);
         BankApp.Tab[] tabs = { BankApp.Tab.Account, BankApp.Tab.Statement, BankApp.Tab.Statistics, BankApp.Tab.Bills, BankApp.Tab.Accounts };
         for (int i = 0; i < tabs.Length; i++)
         {
             // Copy the tab into a local so each click opens its own tab rather than whatever the
             // loop last held.
             BankApp.Tab tab = tabs[i];
-            string label = tab == BankApp.Tab.Bills && overdue > 0 ? $"Bills ({overdue})" : tab.ToString();
+            string label = tab == BankApp.Tab.Bills && unpaid > 0 ? $"Bills ({unpaid})" : tab.ToString();
             NavItem(label, i, tab == _app.Current, () => _app.Open(tab));
         }
 
@@ -89,14 +89,14 @@ internal sealed class ModernView : IView
         float now = SessionData.Instance.gameTime;
         // 168 hours is seven days. Entries BankApp.Internal flags are left out of the totals.
         List<Entry> week = Journal.Entries.Where(e => e.Account == "main" && e.T >= now - 168 && !BankApp.Internal(e)).ToList();
-        int inn = week.Where(e => e.Amount > 0).Sum(e => e.Amount);
-        int outs = -week.Where(e => e.Amount < 0).Sum(e => e.Amount);
+        int moneyIn = week.Where(e => e.Amount > 0).Sum(e => e.Amount);
+        int moneyOut = -week.Where(e => e.Amount < 0).Sum(e => e.Amount);
         // The week totals show on Statement only for the main statement. With an account's history
         // open, Statement falls through to the main balance, as Bills and Accounts do.
         return _app.Current switch
         {
-            BankApp.Tab.Statement when _app.History == null => "week: +" + BankApp.Money(inn) + " -" + BankApp.Money(outs),
-            BankApp.Tab.Statistics => "week: +" + BankApp.Money(inn) + " -" + BankApp.Money(outs),
+            BankApp.Tab.Statement when _app.History == null => "week: +" + BankApp.Money(moneyIn) + " -" + BankApp.Money(moneyOut),
+            BankApp.Tab.Statistics => "week: +" + BankApp.Money(moneyIn) + " -" + BankApp.Money(moneyOut),
             BankApp.Tab.Account => BankApp.Holder(),
             _ => "Balance " + BankApp.Money(Bank.Balance),
         };
@@ -195,11 +195,11 @@ internal sealed class ModernView : IView
         RectTransform filters = Ui.Rect(c, "Filters", 0f, .88f, 1f, 1f);
         if (account == null)
         {
-            BankApp.Filter[] filters_ = { BankApp.Filter.All, BankApp.Filter.In, BankApp.Filter.Out };
-            for (int i = 0; i < filters_.Length; i++)
+            BankApp.Filter[] choices = { BankApp.Filter.All, BankApp.Filter.In, BankApp.Filter.Out };
+            for (int i = 0; i < choices.Length; i++)
             {
                 // Kept per iteration so each button's lambda sets its own filter.
-                BankApp.Filter filter = filters_[i];
+                BankApp.Filter filter = choices[i];
                 ModernUi.ButtonAt(filters, filter.ToString(), () => _app.SetFilter(filter), i * .17f, .08f, i * .17f + .15f, .92f, filter == _app.Show, Small);
             }
         }

@@ -73,11 +73,11 @@ internal static class Statistics
         {
             // The top is at least 1, so the division is always defined. Days with no entry, and
             // negative balances, draw as empty columns.
-            int top2 = Math.Max(1, run.Max(b => b ?? 0));
+            int highest = Math.Max(1, run.Max(b => b ?? 0));
             lines.Add(new Ui.Line
             {
                 Kind = Ui.Kind.Columns,
-                Values = run.Select(b => b == null ? 0f : (float)Math.Max(0, b.Value) / top2).ToList()
+                Values = run.Select(b => b == null ? 0f : (float)Math.Max(0, b.Value) / highest).ToList()
             });
             // Kept on the chart's page.
             lines.Add(new Ui.Line

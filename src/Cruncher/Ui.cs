@@ -274,8 +274,8 @@ internal static class Ui
                 float pick = Bayer[(row % 4) * 4 + (x % 4)];
                 // The thresholds run from 0.03125 to 0.96875. At t = 0.5 exactly 8 of the 16 cells
                 // take b.
-                float thresh2 = (pick + 0.5f) / 16f;
-                pixels[row * w + x] = t > thresh2 ? b : a;
+                float threshold = (pick + 0.5f) / 16f;
+                pixels[row * w + x] = t > threshold ? b : a;
             }
         }
 
