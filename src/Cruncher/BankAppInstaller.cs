@@ -144,8 +144,7 @@ namespace Ledger.Cruncher
                    .GetManifestResourceStream("Ledger.Icons.ledger.png"))
             {
                 if (s == null) return null;
-                var ms = new MemoryStream();
-                try
+                using (var ms = new MemoryStream())
                 {
                     s.CopyTo(ms);
                     // The 2×2 size is a placeholder. LoadImage resizes the texture to the image.
@@ -168,7 +167,6 @@ namespace Ledger.Cruncher
                     sp.hideFlags = HideFlags.HideAndDontSave;
                     return sp;
                 }
-                finally { ms.Dispose(); }
             }
         }
 

@@ -209,13 +209,12 @@ sealed class ClassicView : IView
     /// </summary>
     private void Header(List<string> header)
     {
-        var t = _header;
         if (header.Count > 0)
-            Ui.Label(t, header[0], 0.045f, Ui.Ink, 0.025f, 0.66f, 0.975f, 0.98f, TextAlignmentOptions.Left, Ui.CapsFont);
+            Ui.Label(_header, header[0], 0.045f, Ui.Ink, 0.025f, 0.66f, 0.975f, 0.98f, TextAlignmentOptions.Left, Ui.CapsFont);
         if (header.Count > 1)
-            Ui.Label(t, header[1], 0.043f, Ui.Ink, 0.025f, 0.34f, 0.975f, 0.66f, TextAlignmentOptions.Left);
+            Ui.Label(_header, header[1], 0.043f, Ui.Ink, 0.025f, 0.34f, 0.975f, 0.66f, TextAlignmentOptions.Left);
         if (header.Count > 2)
-            Ui.Label(t, header[2], 0.043f, Ui.Grey, 0.025f, 0.02f, 0.975f, 0.34f, TextAlignmentOptions.Left);
+            Ui.Label(_header, header[2], 0.043f, Ui.Grey, 0.025f, 0.02f, 0.975f, 0.34f, TextAlignmentOptions.Left);
     }
 
     /// <summary>
@@ -225,18 +224,17 @@ sealed class ClassicView : IView
     /// </summary>
     private void Actions(List<(string, Action)> actions)
     {
-        var t = _actions;
         bool paging = _app.Pages > 1;
 
         // The arrows stay on screen but are disabled on a single page and at either end.
-        Ui.ButtonAt(t, "<", () => _app.Turn(-1), 0f, 0f, 0.12f, 1f, !paging || _app.Page == 0, 0.055f);
-        Ui.ButtonAt(t, ">", () => _app.Turn(1), 0.88f, 0f, 1f, 1f, !paging || _app.Page >= _app.Pages - 1, 0.055f);
+        Ui.ButtonAt(_actions, "<", () => _app.Turn(-1), 0f, 0f, 0.12f, 1f, !paging || _app.Page == 0, 0.055f);
+        Ui.ButtonAt(_actions, ">", () => _app.Turn(1), 0.88f, 0f, 1f, 1f, !paging || _app.Page >= _app.Pages - 1, 0.055f);
 
         if (actions.Count == 0)
         {
-            Ui.Frame(t, "Plate", Ui.Pale, false, 0.135f, 0f, 0.865f, 1f);
+            Ui.Frame(_actions, "Plate", Ui.Pale, false, 0.135f, 0f, 0.865f, 1f);
             // Pages are counted from zero internally and shown from one.
-            if (paging) Ui.Label(t, $"{_app.Page + 1} / {_app.Pages}", 0.043f, Ui.Grey, 0.135f, 0f, 0.865f, 1f, TextAlignmentOptions.Center);
+            if (paging) Ui.Label(_actions, $"{_app.Page + 1} / {_app.Pages}", 0.043f, Ui.Grey, 0.135f, 0f, 0.865f, 1f, TextAlignmentOptions.Center);
             return;
         }
 
@@ -249,7 +247,7 @@ sealed class ClassicView : IView
             float x0 = 0.135f + i * span;
             // Only buttons after the first give up 0.01 at their left, leaving a gap between
             // neighbours but none beside the arrow.
-            Ui.ButtonAt(t, text, action, x0 + (i > 0 ? 0.01f : 0f), 0f, x0 + span, 1f, false, 0.043f);
+            Ui.ButtonAt(_actions, text, action, x0 + (i > 0 ? 0.01f : 0f), 0f, x0 + span, 1f, false, 0.043f);
         }
     }
 

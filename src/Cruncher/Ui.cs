@@ -210,12 +210,11 @@ internal static class Ui
     {
         RectTransform panel = Panel(parent, name, Outline, x0, y0, x1, y1);
 
-        float b = bevel;
         // Later siblings draw over earlier ones. EdgeB and Field cover EdgeA except a bevel-wide
         // strip on the left and top, and Field covers EdgeB except the right and bottom strip.
         Inset(panel, "EdgeA", raised ? Light : Shade, OutlineW, OutlineW, OutlineW, OutlineW);
-        Inset(panel, "EdgeB", raised ? Shade : Light, OutlineW + b, OutlineW, OutlineW, OutlineW + b);
-        RectTransform field = Inset(panel, "Field", fill, OutlineW + b, OutlineW + b, OutlineW + b, OutlineW + b);
+        Inset(panel, "EdgeB", raised ? Shade : Light, OutlineW + bevel, OutlineW, OutlineW, OutlineW + bevel);
+        RectTransform field = Inset(panel, "Field", fill, OutlineW + bevel, OutlineW + bevel, OutlineW + bevel, OutlineW + bevel);
         return (panel, field);
     }
 
