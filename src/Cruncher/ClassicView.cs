@@ -76,7 +76,7 @@ sealed class ClassicView : IView
 
         // Rows stop at whole lines, so the page never shows a letter cut
         // through its middle.
-        _rows = Math.Max(3, (int)(_body.rect.height / Ui.Size(0.068f)));
+        _rows = Math.Max(3, (int)(_body.rect.height / Ui.Size(Ui.RowH)));
 
         if (Plugin.Cfg.DebugLogging.Value)
             Plugin.Log.LogInfo($"[cruncher] bank app area ({area.x0:0.###},{area.y0:0.###})-({area.x1:0.###},{area.y1:0.###}), {_rows} rows");
@@ -210,11 +210,11 @@ sealed class ClassicView : IView
     private void Header(List<string> header)
     {
         if (header.Count > 0)
-            Ui.Label(_header, header[0], 0.045f, Ui.Ink, 0.025f, 0.66f, 0.975f, 0.98f, TextAlignmentOptions.Left, Ui.CapsFont);
+            Ui.Label(_header, header[0], Ui.Caps, Ui.Ink, 0.025f, 0.66f, 0.975f, 0.98f, TextAlignmentOptions.Left, Ui.CapsFont);
         if (header.Count > 1)
-            Ui.Label(_header, header[1], 0.043f, Ui.Ink, 0.025f, 0.34f, 0.975f, 0.66f, TextAlignmentOptions.Left);
+            Ui.Label(_header, header[1], Ui.Text, Ui.Ink, 0.025f, 0.34f, 0.975f, 0.66f, TextAlignmentOptions.Left);
         if (header.Count > 2)
-            Ui.Label(_header, header[2], 0.043f, Ui.Grey, 0.025f, 0.02f, 0.975f, 0.34f, TextAlignmentOptions.Left);
+            Ui.Label(_header, header[2], Ui.Text, Ui.Grey, 0.025f, 0.02f, 0.975f, 0.34f, TextAlignmentOptions.Left);
     }
 
     /// <summary>
@@ -234,7 +234,7 @@ sealed class ClassicView : IView
         {
             Ui.Frame(_actions, "Plate", Ui.Pale, false, 0.135f, 0f, 0.865f, 1f);
             // Pages are counted from zero internally and shown from one.
-            if (paging) Ui.Label(_actions, $"{_app.Page + 1} / {_app.Pages}", 0.043f, Ui.Grey, 0.135f, 0f, 0.865f, 1f, TextAlignmentOptions.Center);
+            if (paging) Ui.Label(_actions, $"{_app.Page + 1} / {_app.Pages}", Ui.Text, Ui.Grey, 0.135f, 0f, 0.865f, 1f, TextAlignmentOptions.Center);
             return;
         }
 
@@ -247,7 +247,7 @@ sealed class ClassicView : IView
             float x0 = 0.135f + i * span;
             // Only buttons after the first give up 0.01 at their left, leaving a gap between
             // neighbours but none beside the arrow.
-            Ui.ButtonAt(_actions, text, action, x0 + (i > 0 ? 0.01f : 0f), 0f, x0 + span, 1f, false, 0.043f);
+            Ui.ButtonAt(_actions, text, action, x0 + (i > 0 ? 0.01f : 0f), 0f, x0 + span, 1f, false, Ui.Text);
         }
     }
 
@@ -288,9 +288,9 @@ sealed class ClassicView : IView
 
         // The tile that stands for the open screen is drawn pale; the
         // whole tile is the button.
-        var (tile, body) = Ui.Framed(_tiles, "Tile", on ? Ui.Pale : Ui.Field, true, 0f, y0, 1f, y1, 0.006f);
-        Ui.Label(body, title, 0.045f, Ui.Ink, 0.05f, 0.50f, 0.97f, 0.95f, TextAlignmentOptions.Left, Ui.CapsFont);
-        Ui.Label(body, subtitle, 0.043f, subColour, 0.05f, 0.05f, 0.97f, 0.50f, TextAlignmentOptions.Left);
+        var (tile, body) = Ui.Framed(_tiles, "Tile", on ? Ui.Pale : Ui.Field, true, 0f, y0, 1f, y1, Ui.BevelW);
+        Ui.Label(body, title, Ui.Caps, Ui.Ink, 0.05f, 0.50f, 0.97f, 0.95f, TextAlignmentOptions.Left, Ui.CapsFont);
+        Ui.Label(body, subtitle, Ui.Text, subColour, 0.05f, 0.05f, 0.97f, 0.50f, TextAlignmentOptions.Left);
         Ui.Clickable(tile, click);
     }
 
